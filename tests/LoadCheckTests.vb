@@ -20,30 +20,13 @@ Public Class LoadCheckTests
         Dim Map As HaloMapStruct = Rejected(New Byte() {})
         Assert.Equal(0, Map.MapLength)
 
-        Dim Bytes() As Byte = TestMap.Build()
-        Bytes(0) = 0
-        Map = Rejected(Bytes)
-        Assert.Null(Map.MapVersion)
-
-        Bytes = TestMap.Build()
-        TestMap.Put(Bytes, TestMap.TagCountAt, 1000)
-        Map = Rejected(Bytes)
-        Assert.Null(Map.Tags)
-
-        Bytes = TestMap.Build()
-        TestMap.Put(Bytes, TestMap.ScenarioIdentAt, 999)
-        Map = Rejected(Bytes)
+        Assert.Null(Rejected(0, 0).MapVersion)
+        Assert.Null(Rejected(TestMap.TagCountAt, 1000).Tags)
+        Map = Rejected(TestMap.ScenarioIdentAt, 999)
         Assert.NotNull(Map.Tags)
         Assert.Null(Map.Title)
-
-        Bytes = TestMap.Build()
-        TestMap.Put(Bytes, TestMap.BspCountAt, 100)
-        Map = Rejected(Bytes)
-        Assert.Null(Map.Bsp)
-
-        Bytes = TestMap.Build()
-        TestMap.Put(Bytes, TestMap.StringRefCountAt, &H10000)
-        Map = Rejected(Bytes)
+        Assert.Null(Rejected(TestMap.BspCountAt, 100).Bsp)
+        Map = Rejected(TestMap.StringRefCountAt, &H10000)
         Assert.Equal("Zanzibar", Map.Title)
         Assert.Null(Map.Strings)
     End Sub
@@ -58,6 +41,15 @@ Public Class LoadCheckTests
         Assert.NotEqual("", Map.MapFile)
         Assert.Equal({Nothing, "default", "hello"}, Map.Strings)
     End Sub
+
+    ''' <summary>
+    ''' Loads the test map with one value written over, expecting one box and an empty MapFile.
+    ''' </summary>
+    Private Function Rejected(ByVal At As Int32, ByVal Value As Int32) As HaloMapStruct
+        Dim Bytes() As Byte = TestMap.Build()
+        TestMap.Put(Bytes, At, Value)
+        Return Rejected(Bytes)
+    End Function
 
     Private Function Rejected(ByVal Bytes() As Byte) As HaloMapStruct
         Dim Map As HaloMapStruct = TestMap.Open(Bytes, 1)
