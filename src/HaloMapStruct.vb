@@ -161,13 +161,13 @@ Public Structure HaloMapStruct
         MetaStart = BR.ReadInt32 + IndexOffset
         ' The map name is read one character at a time up to the first null.
         BR.BaseStream.Seek(&H198, SeekOrigin.Begin)
-        Dim Pos As Char
+        Dim Character As Char
         Do
-            Pos = BR.ReadChar
-            If Pos = ChrW(0) Then
+            Character = BR.ReadChar
+            If Character = ChrW(0) Then
                 Exit Do
             End If
-            MapName = MapName + Pos
+            MapName = MapName + Character
         Loop
         BR.BaseStream.Seek(&H140, SeekOrigin.Begin)
         MapTypeNum = BR.ReadByte
