@@ -499,7 +499,7 @@ Public Structure HaloMapStruct
         'RETURNS:   Index Value of the tag with the passed IDENTIFIER
 
         For i As Int32 = 0 To TagCount - 1
-            If CDbl(Tags(i).Identifier) = intID Then Return (i)
+            If Tags(i).Identifier = intID Then Return (i)
         Next
 
         Return (-1)
